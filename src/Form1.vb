@@ -300,6 +300,7 @@ Public Class Form1
     Const PLAYER_DAMAGE_COOLDOWN_FRAMES = 30
 
     Sub New()
+        InitializeComponent()
 
         DoubleBuffered = True ' very important
         Width = TIMED_BALL_MAX_FRAMES
