@@ -570,6 +570,7 @@ Public Class Form1
 
                     If lives <= 0 Then
                         secondTimer.Stop()
+                        cGameState = GameState.Paused
                         MessageBox.Show($"Game Over{vbCrLf}Score: {score}", "Perfect Center Bucket")
                         RestartGame()
                         Exit Sub
@@ -620,6 +621,7 @@ Public Class Form1
 
                     If lives <= 0 Then
                         secondTimer.Stop()
+                        cGameState = GameState.Paused
                         MessageBox.Show($"Game Over{vbCrLf}Score: {score}", "Perfect Center Bucket")
                         RestartGame()
                         Exit Sub
@@ -1087,6 +1089,7 @@ Public Class Form1
             ballTrail.Clear()
             If lives <= 0 Then
                 secondTimer.Stop()
+                cGameState = GameState.Paused
                 MessageBox.Show($"Game Over{vbCrLf}Score: {score}", "Perfect Center Bucket")
                 RestartGame()
                 Exit Sub
@@ -1119,6 +1122,7 @@ Public Class Form1
                 lives -= 1
                 If lives <= 0 Then
                     secondTimer.Stop()
+                    cGameState = GameState.Paused
                     MessageBox.Show($"Game Over{vbCrLf}Score: {score}")
                     RestartGame()
                     Exit Sub
