@@ -328,9 +328,6 @@ Public Class Form1
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
         obstacleBreakable.Add(True)
-        obstacleHP.Add(999)
-        obstacleMaxHP.Add(999)
-        obstacleBreakable.Add(False)
 
         obstacles.Add(New Entity With {.X = 500, .Y = 50, .W = 30, .H = 150})
         obstacleVel.Add(New PointF(0, -2.0F))
@@ -339,9 +336,6 @@ Public Class Form1
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
         obstacleBreakable.Add(True)
-        obstacleHP.Add(999)
-        obstacleMaxHP.Add(999)
-        obstacleBreakable.Add(False)
 
         ' SpawnBall reads player, bucket and obstacles2, so it must run after they exist.
         SpawnBall()
@@ -479,9 +473,6 @@ Public Class Form1
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
         obstacleBreakable.Add(True)
-        obstacleHP.Add(999)
-        obstacleMaxHP.Add(999)
-        obstacleBreakable.Add(False)
 
         obstacles.Add(New Entity With {.X = 500, .Y = 50, .W = 30, .H = 150})
         obstacleVel.Add(New PointF(0, -2.0F))
@@ -490,9 +481,6 @@ Public Class Form1
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
         obstacleBreakable.Add(True)
-        obstacleHP.Add(999)
-        obstacleMaxHP.Add(999)
-        obstacleBreakable.Add(False)
 
         SpawnBall()
         For i = 0 To 2
@@ -1574,10 +1562,12 @@ Public Class Form1
             Dim cx As Single = CSng(r.Right)
             Dim cy As Single = CSng(r.Top + r.Height / 2)
 
-            g.DrawLine(New Pen(Color.Black, 2),
-                       cx - 6, cy,
-                       cx + 6, cy)
-        Else
+            Using linePen As New Pen(Color.Black, 2)
+                g.DrawLine(linePen,
+                           cx - 6, cy,
+                           cx + 6, cy)
+            End Using
+        ElseIf Not (playerDamageCooldown > 0 AndAlso (playerDamageCooldown Mod 6) < 3) Then
             g.FillEllipse(Brushes.DarkOrange, player.Rect)
         End If
 
@@ -1588,7 +1578,7 @@ Public Class Form1
         Else
             playerBrush = Brushes.DarkOrange
         End If
-        g.FillEllipse(playerBrush, player.Rect)
+        If Not isThrowing Then g.FillEllipse(playerBrush, player.Rect)
 
         ' --- Combo Burst Glow Rendering ---
         For Each gp In glowParticles
@@ -1646,7 +1636,9 @@ Public Class Form1
 
         ' Timer ring (only during last 30 frames)
         If currentBallType = BallType.Timed AndAlso timedBallFramesLeft <= 30 Then
-            g.DrawEllipse(New Pen(Color.White, 2), ball.Rect)
+            Using ringPen As New Pen(Color.White, 2)
+                g.DrawEllipse(ringPen, ball.Rect)
+            End Using
         End If
 
         ' --- Coin sparkles ---

@@ -86,6 +86,7 @@ Public Class Jobs
                  HitObstacle(f, 1, "Normal")
                  Assert.True(GetF(f, "ballVX") < 0)
                  Assert.Equal(1, GetF(f, "bounceCount"))
+                 Assert.Equal(2, GetF(f, "obstacleHP")(1))
                  Assert.Equal(14, GetF(f, "dustParticles").Count)
                  Assert.Equal(2, GetF(f, "obstacles").Count)
              End Sub)
@@ -193,7 +194,7 @@ Public Class Jobs
                  Assert.False(GetF(f, "tripleScoreActive"))
                  Assert.Equal(0.1125F, GetF(f, "OBSTACLE_SPEED_SCALE"))
                  Assert.Equal(2, GetF(f, "obstacles").Count)
-                 Assert.Equal(4, GetF(f, "obstacleHP").Count)
+                 Assert.Equal(2, GetF(f, "obstacleHP").Count)
                  Assert.Equal(3, GetF(f, "enemies").Count)
              End Sub)
     End Sub

@@ -61,11 +61,8 @@ Public Class Rules
                  Assert.Equal(2, GetF(f, "score"))
                  HitObstacle(f, 0, "Heavy")
                  Assert.Equal(14, GetF(f, "score"))
-                 For Each name In {"obstacles", "obstacleVel", "obstacleMoveTypes", "obstacles2"}
+                 For Each name In {"obstacles", "obstacleVel", "obstacleMoveTypes", "obstacles2", "obstacleHP", "obstacleMaxHP", "obstacleBreakable"}
                      Assert.Equal(1, GetF(f, name).Count)
-                 Next
-                 For Each name In {"obstacleHP", "obstacleMaxHP", "obstacleBreakable"}
-                     Assert.Equal(3, GetF(f, name).Count)
                  Next
                  Assert.Equal(500.0F, GetF(f, "obstacles")(0).X)
              End Sub)
