@@ -49,12 +49,12 @@ Public Class Form1
 
     Dim player, ball, bucket As Entity
     ''' <summary>
-    ''' obstacles, obstacles2, obstacleVel and obstacleMoveTypes are parallel by index. obstacles2
-    ''' holds each obstacle's whole travel lane: a full-height strip for vertical movers and a
-    ''' full-width strip for horizontal ones. Only SpawnBall reads it, to keep a new ball out of
-    ''' that lane.
+    ''' obstacles, obstacleLanes, obstacleVel and obstacleMoveTypes are parallel by index.
+    ''' obstacleLanes holds each obstacle's whole travel lane: a full-height strip for vertical
+    ''' movers and a full-width strip for horizontal ones. Only SpawnBall reads it, to keep a new
+    ''' ball out of that lane.
     ''' </summary>
-    Dim obstacles, obstacles2 As New List(Of Entity)
+    Dim obstacles, obstacleLanes As New List(Of Entity)
     Dim obstacleVel As New List(Of PointF)
     Dim obstacleMoveTypes As New List(Of oMoveType)
     Dim hasBall As Boolean = False
@@ -158,7 +158,7 @@ Public Class Form1
     Dim bucketAmplitude As Single = 272.0F
     Dim bucketFrequency As Single = 0.015F
     Dim bucketPhase As Single = 0.0F
-    Dim bucketMoveMode2 As bMoveMode = bMoveMode.Normal
+    Dim bucketMoveMode As bMoveMode = bMoveMode.Normal
 
     Dim bucketModeFramesLeft As Integer
 
@@ -319,11 +319,11 @@ Public Class Form1
         bucket = New Entity With {.X = 840, .Y = 150, .W = 30, .H = 90}
         bucketBaseY = bucket.Y
 
-        ' Each starting obstacle adds one matching entry to obstacles, obstacleVel, obstacles2 and
-        ' obstacleMoveTypes.
+        ' Each starting obstacle adds one matching entry to obstacles, obstacleVel, obstacleLanes
+        ' and obstacleMoveTypes.
         obstacles.Add(New Entity With {.X = 300, .Y = 120, .W = 30, .H = 200})
         obstacleVel.Add(New PointF(0, ENEMY_SPEED))
-        obstacles2.Add(New Entity With {.X = 300, .Y = 0, .W = 30, .H = 650})
+        obstacleLanes.Add(New Entity With {.X = 300, .Y = 0, .W = 30, .H = 650})
         obstacleMoveTypes.Add(oMoveType.Vertical)
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
@@ -331,13 +331,13 @@ Public Class Form1
 
         obstacles.Add(New Entity With {.X = 500, .Y = 50, .W = 30, .H = 150})
         obstacleVel.Add(New PointF(0, -2.0F))
-        obstacles2.Add(New Entity With {.X = 500, .Y = 0, .W = 30, .H = 650})
+        obstacleLanes.Add(New Entity With {.X = 500, .Y = 0, .W = 30, .H = 650})
         obstacleMoveTypes.Add(oMoveType.Vertical)
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
         obstacleBreakable.Add(True)
 
-        ' SpawnBall reads player, bucket and obstacles2, so it must run after they exist.
+        ' SpawnBall reads player, bucket and obstacleLanes, so it must run after they exist.
         SpawnBall()
         For i = 0 To 2
             SpawnEnemy()
@@ -364,7 +364,7 @@ Public Class Form1
     Private Sub RestartGame()
         ' Reset lists
         obstacles.Clear()
-        obstacles2.Clear()
+        obstacleLanes.Clear()
         obstacleVel.Clear()
         obstacleMoveTypes.Clear()
         glowParticles.Clear()
@@ -433,7 +433,7 @@ Public Class Form1
         bucketAmplitude = 272
         bucketFrequency = 0.015F
         bucketPhase = 0
-        bucketMoveMode2 = bMoveMode.Normal
+        bucketMoveMode = bMoveMode.Normal
         bucketModeFramesLeft = 0
 
         ' Reset bounces and frame counter
@@ -468,7 +468,7 @@ Public Class Form1
 
         obstacles.Add(New Entity With {.X = 300, .Y = 120, .W = 30, .H = 200})
         obstacleVel.Add(New PointF(0, ENEMY_SPEED))
-        obstacles2.Add(New Entity With {.X = 300, .Y = 0, .W = 30, .H = 650})
+        obstacleLanes.Add(New Entity With {.X = 300, .Y = 0, .W = 30, .H = 650})
         obstacleMoveTypes.Add(oMoveType.Vertical)
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
@@ -476,7 +476,7 @@ Public Class Form1
 
         obstacles.Add(New Entity With {.X = 500, .Y = 50, .W = 30, .H = 150})
         obstacleVel.Add(New PointF(0, -2.0F))
-        obstacles2.Add(New Entity With {.X = 500, .Y = 0, .W = 30, .H = 650})
+        obstacleLanes.Add(New Entity With {.X = 500, .Y = 0, .W = 30, .H = 650})
         obstacleMoveTypes.Add(oMoveType.Vertical)
         obstacleHP.Add(3)
         obstacleMaxHP.Add(3)
@@ -669,12 +669,12 @@ Public Class Form1
         Dim currentSpeedScale As Single = If(slowMoActive, SLOWMO_FACTOR, 1.0F)
 
         ' --- Bucket Movement Modes ---
-        If bucketMoveMode2 = bMoveMode.Normal AndAlso rng.NextDouble() < BUCKET_PATTERN_CHANCE Then
+        If bucketMoveMode = bMoveMode.Normal AndAlso rng.NextDouble() < BUCKET_PATTERN_CHANCE Then
             If rng.Next(2) = 0 Then
-                bucketMoveMode2 = bMoveMode.Paused
+                bucketMoveMode = bMoveMode.Paused
                 bucketModeFramesLeft = rng.Next(BUCKET_PAUSE_MIN, BUCKET_PAUSE_MAX)
             Else
-                bucketMoveMode2 = bMoveMode.Burst
+                bucketMoveMode = bMoveMode.Burst
                 bucketModeFramesLeft = rng.Next(BUCKET_BURST_MIN, BUCKET_BURST_MAX)
             End If
         End If
@@ -683,14 +683,14 @@ Public Class Form1
         ' 14 s). Slow motion (0.4) and burst (2.5) scale it.
         Dim bucketSpeedScale As Single = bucketFrequency * currentSpeedScale
 
-        Select Case bucketMoveMode2
+        Select Case bucketMoveMode
             Case bMoveMode.Paused
                 bucketModeFramesLeft -= 1
-                If bucketModeFramesLeft <= 0 Then bucketMoveMode2 = bMoveMode.Normal
+                If bucketModeFramesLeft <= 0 Then bucketMoveMode = bMoveMode.Normal
             Case bMoveMode.Burst
                 bucketPhase += bucketSpeedScale * BUCKET_BURST_MULTIPLIER
                 bucketModeFramesLeft -= 1
-                If bucketModeFramesLeft <= 0 Then bucketMoveMode2 = bMoveMode.Normal
+                If bucketModeFramesLeft <= 0 Then bucketMoveMode = bMoveMode.Normal
             Case Else
                 bucketPhase += bucketSpeedScale
         End Select
@@ -798,19 +798,19 @@ Public Class Form1
             Dim cx = bucket.X + bucket.W / 2
             Dim cy = bucket.Y + bucket.H / 2
 
-            Dim dx2 = cx - bx
-            Dim dy2 = cy - by
-            Dim dist = Math.Sqrt(dx2 * dx2 + dy2 * dy2)
+            Dim dx = cx - bx
+            Dim dy = cy - by
+            Dim dist = Math.Sqrt(dx * dx + dy * dy)
 
             ' dist > 1 avoids dividing by a near-zero length. Pull is linear: at distance 60 it
             ' adds 0.075 per update.
             If dist > 1 AndAlso dist < MAGNET_RANGE Then
-                dx2 /= dist
-                dy2 /= dist
+                dx /= dist
+                dy /= dist
 
                 Dim pull = (1.0 - dist / MAGNET_RANGE) * MAGNET_STRENGTH
-                ballVX += dx2 * pull
-                ballVY += dy2 * pull
+                ballVX += dx * pull
+                ballVY += dy * pull
             End If
         End If
 
@@ -865,7 +865,7 @@ Public Class Form1
                         obstacles.RemoveAt(i)
                         obstacleVel.RemoveAt(i)
                         obstacleMoveTypes.RemoveAt(i)
-                        obstacles2.RemoveAt(i)
+                        obstacleLanes.RemoveAt(i)
                         obstacleHP.RemoveAt(i)
                         obstacleMaxHP.RemoveAt(i)
                         obstacleBreakable.RemoveAt(i)
@@ -994,7 +994,7 @@ Public Class Form1
         If Not hasBall AndAlso ball.Rect.IntersectsWith(bucket.Rect) Then
             ' Offset is taken from the ball's top edge, not its centre. With bucket.H 90 the
             ' centred band is an offset strictly between 30 and 60.
-            Dim ballCenterY As Single = ball.Y - bucket.Y
+            Dim ballOffsetY As Single = ball.Y - bucket.Y
             Dim bucketThird As Double = bucket.H / 3
 
             ' Type multiplier FIRST
@@ -1013,7 +1013,7 @@ Public Class Form1
             End If
 
             ' Combo logic
-            If ballCenterY > bucketThird AndAlso ballCenterY < bucketThird * 2 Then
+            If ballOffsetY > bucketThird AndAlso ballOffsetY < bucketThird * 2 Then
                 ' Milestones are checked with the new combo value before the decay timer is
                 ' refilled.
                 combo += 1
@@ -1037,7 +1037,7 @@ Public Class Form1
 
             SpawnSparkles(bx, by)
 
-            If ballCenterY > bucketThird AndAlso ballCenterY < bucketThird * 2 Then
+            If ballOffsetY > bucketThird AndAlso ballOffsetY < bucketThird * 2 Then
                 SpawnSparkles(bx, by)
                 SpawnSparkles(bx, by)
             End If
@@ -1331,7 +1331,7 @@ Public Class Form1
 
             tries = tries + 1
             If tries > 50 Then Exit Do
-        Loop While newPos.IntersectsWith(player.Rect) OrElse newPos.IntersectsWith(bucket.Rect) OrElse obstacles2.Any(Function(o) newPos.IntersectsWith(o.Rect))
+        Loop While newPos.IntersectsWith(player.Rect) OrElse newPos.IntersectsWith(bucket.Rect) OrElse obstacleLanes.Any(Function(o) newPos.IntersectsWith(o.Rect))
 
         ' Avoid spawning too close to player or bucket
         ball = New Entity With {.X = newPos.X, .Y = newPos.Y, .W = ball.W, .H = ball.H}
@@ -1681,9 +1681,9 @@ Public Class Form1
         g.DrawString($"Obstacles: {obstacles.Count}", New Font("Arial", 11, FontStyle.Bold), Brushes.LightSteelBlue, 10, 90)
         g.DrawString($"Bucket Size: {bucket.H}", New Font("Arial", 11, FontStyle.Bold), Brushes.LightCoral, 10, 110)
 
-        If bucketMoveMode2 = bMoveMode.Paused Then
+        If bucketMoveMode = bMoveMode.Paused Then
             g.DrawString("BUCKET PAUSED", New Font("Arial", THROW_SPEED, FontStyle.Bold), Brushes.LightGray, 300, 90)
-        ElseIf bucketMoveMode2 = bMoveMode.Burst Then
+        ElseIf bucketMoveMode = bMoveMode.Burst Then
             g.DrawString("BUCKET BURST!", New Font("Arial", THROW_SPEED, FontStyle.Bold), Brushes.Red, 300, 90)
         End If
 
@@ -1929,7 +1929,7 @@ Public Sub ThrowStraight()
             obstacleVel.Add(New PointF(0, dir * rng.Next(1, 3)))
             obstacleMoveTypes.Add(oMoveType.Vertical)
 
-            obstacles2.Add(New Entity With {
+            obstacleLanes.Add(New Entity With {
             .X = x,
             .Y = 0,
             .W = w,
@@ -1940,7 +1940,7 @@ Public Sub ThrowStraight()
             obstacleVel.Add(New PointF(dir * rng.Next(1, 3), 0))
             obstacleMoveTypes.Add(oMoveType.Horizontal)
 
-            obstacles2.Add(New Entity With {
+            obstacleLanes.Add(New Entity With {
             .X = 0,
             .Y = y,
             .W = ClientSize.Width,

@@ -75,7 +75,7 @@ Module Game
     ''' <summary>Holds the bucket still, then lays the ball in it <paramref name="offset"/> px below its top.</summary>
     Sub IntoBucket(f As Form1, type As String, offset As Single)
         SetEnemy(f, 400, 600)
-        SetF(f, "bucketMoveMode2", "Paused")
+        SetF(f, "bucketMoveMode", "Paused")
         SetF(f, "bucketModeFramesLeft", 100)
         Run(f, "UpdateGame")
         Dim b = Ent(f, "bucket")

@@ -61,7 +61,7 @@ Public Class Rules
                  Assert.Equal(2, GetF(f, "score"))
                  HitObstacle(f, 0, "Heavy")
                  Assert.Equal(14, GetF(f, "score"))
-                 For Each name In {"obstacles", "obstacleVel", "obstacleMoveTypes", "obstacles2", "obstacleHP", "obstacleMaxHP", "obstacleBreakable"}
+                 For Each name In {"obstacles", "obstacleVel", "obstacleMoveTypes", "obstacleLanes", "obstacleHP", "obstacleMaxHP", "obstacleBreakable"}
                      Assert.Equal(1, GetF(f, name).Count)
                  Next
                  Assert.Equal(500.0F, GetF(f, "obstacles")(0).X)
@@ -174,7 +174,7 @@ Public Class Rules
     <Fact>
     Sub ClockSpawnsObstaclesFrom150AndEnemiesUpToSix()
         Play(Sub(f)
-                 For Each name In {"obstacles", "obstacles2", "obstacleVel", "obstacleMoveTypes", "obstacleHP", "obstacleMaxHP", "obstacleBreakable"}
+                 For Each name In {"obstacles", "obstacleLanes", "obstacleVel", "obstacleMoveTypes", "obstacleHP", "obstacleMaxHP", "obstacleBreakable"}
                      GetF(f, name).Clear()
                  Next
                  SetF(f, "timeLeft", 152)
@@ -210,12 +210,12 @@ Public Class Rules
     Sub BucketHoldsInAPauseAndSpeedsUpInABurst()
         Play(Sub(f)
                  SetEnemy(f, 400, 600)
-                 SetF(f, "bucketMoveMode2", "Paused")
+                 SetF(f, "bucketMoveMode", "Paused")
                  SetF(f, "bucketModeFramesLeft", 1)
                  Run(f, "UpdateGame")
                  Assert.Equal(0F, GetF(f, "bucketPhase"))
-                 Assert.Equal("Normal", GetF(f, "bucketMoveMode2").ToString())
-                 SetF(f, "bucketMoveMode2", "Burst")
+                 Assert.Equal("Normal", GetF(f, "bucketMoveMode").ToString())
+                 SetF(f, "bucketMoveMode", "Burst")
                  SetF(f, "bucketModeFramesLeft", 10)
                  Run(f, "UpdateGame")
                  Assert.Equal(0.015F * 2.5F, GetF(f, "bucketPhase"))
