@@ -79,9 +79,6 @@ Public Class Form1
     ''' For example, 180 frames last 6 seconds of play.
     ''' </summary>
     Const FIXED_STEP As Double = 1 / 30 ' 30 FPS fixed update
-    ''' <summary>
-    ''' Also the font size of several HUD lines, so changing it resizes that text.
-    ''' </summary>
     Const THROW_SPEED As Single = 12.0F
     Const EPSILON As Single = 0.1F
     Dim rng As New Random()
@@ -117,8 +114,7 @@ Public Class Form1
     Const AUTOAIM_THROWS = 3
     Const AUTOAIM_STRENGTH = 0.25F
     ''' <summary>
-    ''' Also used as the form Width in Sub New, so changing it resizes the window. At 30 updates per
-    ''' second, 900 is 30 seconds of ball time.
+    ''' At 30 updates per second, 900 is 30 seconds of ball time.
     ''' </summary>
     Const TIMED_BALL_MAX_FRAMES = 60 * 15 '15 sec
 
@@ -191,10 +187,6 @@ Public Class Form1
     ' ===== Game Phase Flag =====
     Dim ballInFlight As Boolean = False
 
-    ''' <summary>
-    ''' COMBO_METER_Y (200) is also SpawnObstacle's horizontal margin, and COMBO_METER_X narrows the
-    ''' ball spawn range. Moving the meter changes both.
-    ''' </summary>
     Const COMBO_METER_WIDTH = 110
     Const COMBO_METER_HEIGHT = 14
     Const COMBO_METER_X = 10
@@ -303,7 +295,7 @@ Public Class Form1
         InitializeComponent()
 
         DoubleBuffered = True ' very important
-        Width = TIMED_BALL_MAX_FRAMES
+        Width = 900
         Height = 650
         Text = "Perfect Center Bucket - Skill Is the Only Shortcut"
 
@@ -322,7 +314,7 @@ Public Class Form1
         ' Each starting obstacle adds one matching entry to obstacles, obstacleVel, obstacleLanes
         ' and obstacleMoveTypes.
         obstacles.Add(New Entity With {.X = 300, .Y = 120, .W = 30, .H = 200})
-        obstacleVel.Add(New PointF(0, ENEMY_SPEED))
+        obstacleVel.Add(New PointF(0, 2.0F))
         obstacleLanes.Add(New Entity With {.X = 300, .Y = 0, .W = 30, .H = 650})
         obstacleMoveTypes.Add(oMoveType.Vertical)
         obstacleHP.Add(3)
@@ -394,7 +386,7 @@ Public Class Form1
         timeLeft = 180
 
         ' Reset bucket speed
-        bucketSpeed = BUCKET_BURST_MULTIPLIER
+        bucketSpeed = 2.5F
 
         ' Reset movement
         moveUp = False
@@ -467,7 +459,7 @@ Public Class Form1
         bucketBaseY = bucket.Y
 
         obstacles.Add(New Entity With {.X = 300, .Y = 120, .W = 30, .H = 200})
-        obstacleVel.Add(New PointF(0, ENEMY_SPEED))
+        obstacleVel.Add(New PointF(0, 2.0F))
         obstacleLanes.Add(New Entity With {.X = 300, .Y = 0, .W = 30, .H = 650})
         obstacleMoveTypes.Add(oMoveType.Vertical)
         obstacleHP.Add(3)
@@ -1261,7 +1253,7 @@ Public Class Form1
         .VX = CSng(Math.Cos(angle) * speed),
         .VY = CSng(Math.Sin(angle) * speed),
         .Life = GLOW_LIFE,
-        .Radius = rng.Next(6, BALL_TRAIL_MAX),
+        .Radius = rng.Next(6, 12),
         .Alpha = 140
     })
             Next
@@ -1325,7 +1317,7 @@ Public Class Form1
         ' from 20 to 849.
         Do
             newPos = New Rectangle(
-            rng.Next(20, ClientSize.Width - 40 - COMBO_METER_X),
+            rng.Next(20, ClientSize.Width - 50),
             rng.Next(40, ClientSize.Height - 60),
             ball.W, ball.H)
 
@@ -1661,9 +1653,9 @@ Public Class Form1
         Next
 
         ' Player / ball type indicator
-        g.DrawString($"Score: {score}", New Font("Arial", THROW_SPEED, FontStyle.Bold), Brushes.White, 10, 10)
-        g.DrawString($"Time: {timeLeft}", New Font("Arial", THROW_SPEED), Brushes.White, 10, 30)
-        g.DrawString($"Lives: {lives}", New Font("Arial", THROW_SPEED, FontStyle.Bold), Brushes.LightCoral, 10, 130)
+        g.DrawString($"Score: {score}", New Font("Arial", 12, FontStyle.Bold), Brushes.White, 10, 10)
+        g.DrawString($"Time: {timeLeft}", New Font("Arial", 12), Brushes.White, 10, 30)
+        g.DrawString($"Lives: {lives}", New Font("Arial", 12, FontStyle.Bold), Brushes.LightCoral, 10, 130)
 
         If currentBallType = BallType.Timed Then
             ' At 30 updates per second this shows whole seconds.
@@ -1682,9 +1674,9 @@ Public Class Form1
         g.DrawString($"Bucket Size: {bucket.H}", New Font("Arial", 11, FontStyle.Bold), Brushes.LightCoral, 10, 110)
 
         If bucketMoveMode = bMoveMode.Paused Then
-            g.DrawString("BUCKET PAUSED", New Font("Arial", THROW_SPEED, FontStyle.Bold), Brushes.LightGray, 300, 90)
+            g.DrawString("BUCKET PAUSED", New Font("Arial", 12, FontStyle.Bold), Brushes.LightGray, 300, 90)
         ElseIf bucketMoveMode = bMoveMode.Burst Then
-            g.DrawString("BUCKET BURST!", New Font("Arial", THROW_SPEED, FontStyle.Bold), Brushes.Red, 300, 90)
+            g.DrawString("BUCKET BURST!", New Font("Arial", 12, FontStyle.Bold), Brushes.Red, 300, 90)
         End If
 
         If combo > 0 Then
@@ -1728,7 +1720,7 @@ Public Class Form1
             End If
 
             ' Progress fill
-            g.FillRectangle(meterBrush, COMBO_METER_X, COMBO_METER_Y, CInt(110 * ratio), COMBO_METER_HEIGHT + pulseOffset)
+            g.FillRectangle(meterBrush, COMBO_METER_X, COMBO_METER_Y, CInt(COMBO_METER_WIDTH * ratio), COMBO_METER_HEIGHT + pulseOffset)
 
 
             ' Border
@@ -1752,7 +1744,7 @@ Public Class Form1
                      ClientSize.Width \ 2 - 80,
                      ClientSize.Height \ 2 - 40)
             End Using
-            g.DrawString("Press Q or ESC to Quit", New Font("Arial", THROW_SPEED, FontStyle.Bold), Brushes.LightGray,
+            g.DrawString("Press Q or ESC to Quit", New Font("Arial", 12, FontStyle.Bold), Brushes.LightGray,
                  ClientSize.Width \ 2 - 110, ClientSize.Height \ 2 + 10)
         End If
 
@@ -1895,7 +1887,7 @@ Public Sub ThrowStraight()
         Dim h As Integer = rng.Next(120, 220)
 
         ' Safe horizontal range (wall-safe)
-        Dim x As Integer = rng.Next(COMBO_METER_Y, ClientSize.Width - COMBO_METER_Y)
+        Dim x As Integer = rng.Next(200, ClientSize.Width - 200)
         Dim y As Integer = rng.Next(0, ClientSize.Height - h)
 
         Dim newObs As New Entity With {.X = x, .Y = y, .W = w, .H = h}
@@ -2084,11 +2076,10 @@ Public Sub ThrowStraight()
         bucketShakeFramesLeft = BUCKET_SHAKE_FRAMES
     End Sub
     ''' <summary>
-    ''' SPARKLE_LIFE doubles as the particle count, 20 per call; a centred catch calls this three
-    ''' times.
+    ''' Adds 20 particles per call; a centred catch calls this three times.
     ''' </summary>
     Public Sub SpawnSparkles(cx As Single, cy As Single)
-        For i = 1 To SPARKLE_LIFE
+        For i = 1 To 20
             Dim angle As Single = CSng(rng.NextDouble() * Math.PI * 2)
             Dim speed As Single = CSng(rng.NextDouble() * 4 + 1) ' increased radial speed
 
