@@ -695,11 +695,10 @@ Public Class Form1
             Dim o = obstacles(i)
             Dim v = obstacleVel(i)
             Dim moveType = obstacleMoveTypes(i)
-            Dim speedScale = If(slowMoActive, SLOWMO_FACTOR, 1.0F)
             ' o and v are copies; the write-back at the end of the loop is what actually moves the
             ' obstacle.
-            o.X += v.X * speedScale
-            o.Y += v.Y * speedScale
+            o.X += v.X * currentSpeedScale
+            o.Y += v.Y * currentSpeedScale
 
             ' Bounce on screen edges
             Select Case moveType
@@ -723,9 +722,8 @@ Public Class Form1
         For i = 0 To enemies.Count - 1
             Dim e = enemies(i)
             Dim v = enemyVel(i)
-            Dim speedScale = If(slowMoActive, SLOWMO_FACTOR, 1.0F)
-            e.X += v.X * speedScale
-            e.Y += v.Y * speedScale
+            e.X += v.X * currentSpeedScale
+            e.Y += v.Y * currentSpeedScale
 
             If e.X < 0 OrElse e.X + e.W > ClientSize.Width Then v.X = -v.X
             If e.Y < 0 OrElse e.Y + e.H > ClientSize.Height Then v.Y = -v.Y
@@ -1499,15 +1497,15 @@ Public Class Form1
 
         ' Bucket internal separators relative to bucket position
         g.DrawLine(Pens.White,
-               CSng(bucket.X),
+               bucket.X,
                CSng(bucket.Y + bucket.H / 3),
-               CSng(bucket.X + bucket.W),
+               bucket.X + bucket.W,
                CSng(bucket.Y + bucket.H / 3))
 
         g.DrawLine(Pens.White,
-               CSng(bucket.X),
+               bucket.X,
                CSng(bucket.Y + bucket.H * 2 / 3),
-               CSng(bucket.X + bucket.W),
+               bucket.X + bucket.W,
                CSng(bucket.Y + bucket.H * 2 / 3))
         ' Draw obstacles
         For i = 0 To obstacles.Count - 1
@@ -1551,7 +1549,7 @@ Public Class Form1
             g.FillEllipse(Brushes.OrangeRed, r)
 
             ' ----- Direction line during throw -----
-            Dim cx As Single = CSng(r.Right)
+            Dim cx As Single = r.Right
             Dim cy As Single = CSng(r.Top + r.Height / 2)
 
             Using linePen As New Pen(Color.Black, 2)
