@@ -170,7 +170,7 @@ Public Class Form1
     ''' On average once per 133 Normal updates, about every 4.4 seconds.
     ''' </summary>
     Const BUCKET_PATTERN_CHANCE = 0.0075F ' per frame (less common)
-    ' ===== Bounce Tracking (COMBO EXTENSION) =====
+    ' ===== Bounce Tracking =====
     Dim bounceCount As Integer = 0
     Dim lastBounceFrame As Integer = 0
 
@@ -911,7 +911,7 @@ Public Class Form1
                     RegisterBounce()
 
 
-                    ' Dust particles (keep these since we're bouncing)
+                    ' Dust particles
 
                     Dim cxp As Single = ball.X + ball.W / 2
                     Dim cyp As Single = ball.Y + ball.H / 2
@@ -1440,7 +1440,7 @@ Public Class Form1
             hasBall = False
             ballInFlight = True
 
-            ' --- THROW ANIMATION (now along the actual throw direction) ---
+            ' --- THROW ANIMATION ---
             isThrowing = True
             throwAnimFrame = 0
 
@@ -2079,7 +2079,7 @@ Public Sub ThrowStraight()
     Public Sub SpawnSparkles(cx As Single, cy As Single)
         For i = 1 To 20
             Dim angle As Single = CSng(rng.NextDouble() * Math.PI * 2)
-            Dim speed As Single = CSng(rng.NextDouble() * 4 + 1) ' increased radial speed
+            Dim speed As Single = CSng(rng.NextDouble() * 4 + 1)
 
             sparkles.Add(New Sparkle With {
             .X = cx,
