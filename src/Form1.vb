@@ -1557,8 +1557,6 @@ Public Class Form1
                            cx - 6, cy,
                            cx + 6, cy)
             End Using
-        ElseIf Not (playerDamageCooldown > 0 AndAlso (playerDamageCooldown Mod 6) < 3) Then
-            g.FillEllipse(Brushes.DarkOrange, player.Rect)
         End If
 
         ' Player damage feedback (flash)
